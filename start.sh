@@ -61,7 +61,7 @@ CONF
 nginx -c "$DATA/nginx.conf" > "$DATA/nginx.log" 2>&1 &
 echo $! > "$DATA/nginx.pid"
 
-for i in $(seq 120); do curl -s -o /dev/null "http://127.0.0.1:$WEB_PORT/logout.aspx" && break; sleep 1; done
+for i in $(seq 120); do curl -sf -o /dev/null "http://127.0.0.1:$WEB_PORT/logout.aspx" && break; sleep 1; done
 PAGE="TransferDocument.aspx?LangID=2&StaffID=1&StaffRoleID=1&DocumentTypeID=3&RequestDocumentTypeID=17&InvenID=1"
 echo "Sign in: http://127.0.0.1:$WEB_PORT/signin.aspx?UserName=somchai&ReturnUrl=$(python3 -c 'import sys,urllib.parse;print(urllib.parse.quote("/"+sys.argv[1],safe=""))' "$PAGE")"
 echo "Page:    http://127.0.0.1:$WEB_PORT/$PAGE"

@@ -15,7 +15,11 @@ Public Class SignInStandIn
             context.Response.Write("Signed out.")
         Else
             FormsAuthentication.SetAuthCookie(context.Request.QueryString("UserName"), False)
-            context.Response.Redirect(If(context.Request.QueryString("ReturnUrl"), "TransferDocument.aspx"))
+            If context.Request.QueryString("ReturnUrl") Is Nothing Then
+                context.Response.Write("Signed in.")
+            Else
+                context.Response.Redirect(context.Request.QueryString("ReturnUrl"))
+            End If
         End If
     End Sub
 End Class
