@@ -463,7 +463,7 @@ Public Class Inventory_TransferDocument
             msgApprove = ListLangData(1).Lang
             msgCancel = ListLangData(2).Lang
             msgDelete = ListLangData(3).Lang
-            msgCheckMaterial = ListLangData(5).Lang
+            msgCheckMaterial = ListLangData(4).Lang
             msgTransferUpToAmount = ClsWebInventory.InventoryUtil.GetLangText(ListLangData, 5, "ระบบไม่อนุญาตให้โอนสินค้าเกิน") & " " &
                     docTypeProperty.CanReceiveAmountUpToPercent & " " & ClsWebInventory.InventoryUtil.GetLangText(ListLangData, 6, "% ของจำนวนขอสินค้า")
         Catch ex As Exception

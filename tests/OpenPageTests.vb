@@ -41,7 +41,7 @@ Public Class OpenPageTests
     <Fact>
     Public Sub TheCreateButtonFollowsTheRolePermission()
         Dim b As New Browser()
-        b.Open("TransferDocument.aspx?" & Query.Replace("StaffID=1&StaffRoleID=1", "StaffID=3&StaffRoleID=3"))
+        b.Page(staff:=3)
         Assert.Contains("disabled", b.Tag("btnCreateDocument"))
         Assert.Equal({"1"}, b.Options("ddlInv"))
     End Sub

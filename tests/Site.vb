@@ -64,8 +64,8 @@ Public Class Browser
     End Function
 
     ' Opens the page with the sample query and what follows it.
-    Public Function Page(Optional ByVal more As String = "") As Browser
-        Return Open("TransferDocument.aspx?" & Query & more)
+    Public Function Page(Optional ByVal more As String = "", Optional ByVal staff As Integer = 1) As Browser
+        Return Open("TransferDocument.aspx?" & Query.Replace("StaffID=1&StaffRoleID=1", "StaffID=" & staff & "&StaffRoleID=" & staff) & more)
     End Function
 
     Private Shared Function Attr(ByVal tag As String, ByVal name As String) As String
