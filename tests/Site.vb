@@ -68,6 +68,9 @@ Public Class Browser
         Return Open("TransferDocument.aspx?" & Query.Replace("StaffID=1&StaffRoleID=1", "StaffID=" & staff & "&StaffRoleID=" & staff) & more)
     End Function
 
+    ' The inside of a start tag, whose quoted values may hold ">".
+    Private Const Inside As String = "((?:[^>""]|""[^""]*"")*)"
+
     Private Shared Function Attr(ByVal tag As String, ByVal name As String) As String
         Dim m As Match = Regex.Match(tag, "\s" & name & "=""([^""]*)""")
         Return If(m.Success, Net.WebUtility.HtmlDecode(m.Groups(1).Value), Nothing)
@@ -76,14 +79,14 @@ Public Class Browser
     ' What the browser would send for the form as it stands: fields, selected options, ticked boxes.
     Public Function FormFields() As List(Of KeyValuePair(Of String, String))
         Dim fields As New List(Of KeyValuePair(Of String, String))
-        For Each m As Match In Regex.Matches(Html, "<input[^>]*>")
+        For Each m As Match In Regex.Matches(Html, "<input" & Inside & ">")
             Dim type As String = Attr(m.Value, "type"), name As String = Attr(m.Value, "name")
             If name Is Nothing OrElse Attr(m.Value, "disabled") IsNot Nothing Then Continue For
             If type = "checkbox" AndAlso Attr(m.Value, "checked") Is Nothing Then Continue For
             fields.Add(New KeyValuePair(Of String, String)(name, If(Attr(m.Value, "value"), "")))
         Next
-        For Each m As Match In Regex.Matches(Html, "<select([^>]*)>(.*?)</select>", RegexOptions.Singleline)
-            Dim options = Regex.Matches(m.Groups(2).Value, "<option[^>]*>").Cast(Of Match)().Select(Function(o) o.Value).ToList()
+        For Each m As Match In Regex.Matches(Html, "<select" & Inside & ">(.*?)</select>", RegexOptions.Singleline)
+            Dim options = Regex.Matches(m.Groups(2).Value, "<option" & Inside & ">").Cast(Of Match)().Select(Function(o) o.Value).ToList()
             Dim chosen As String = If(options.FirstOrDefault(Function(o) o.Contains("selected=")), options.FirstOrDefault())
             If chosen IsNot Nothing Then fields.Add(New KeyValuePair(Of String, String)(Attr(m.Groups(1).Value, "name"), Attr(chosen, "value")))
         Next
