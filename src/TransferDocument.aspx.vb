@@ -899,7 +899,7 @@ Public Class Inventory_TransferDocument
                 UnitName(FocusControl.Price, editDocDetailID, materialList(0).MaterialID, editUnitID, Request.QueryString("DocumentShopID"))
 
                 lblOriginalRequestAmount.Text = SumAmount.ToString(formatObject.CurrencyFormat, InvC)
-                lbRequestAmount.Text = displayAmount.ToString(formatObject.CurrencyFormat, InvC)
+                lbRequestAmount.Text = CType(hdfCompareRequestAmount.Value, Decimal).ToString(formatObject.CurrencyFormat, InvC)
             End If
 
 
