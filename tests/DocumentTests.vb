@@ -61,7 +61,7 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
-    Public Sub ApproveMovesTheStockAndShowsTheDocumentReadOnly()
+    Public Sub ApproveMovesTheStockShowsTheDocumentReadOnlyAndCancelGivesTheStockBack()
         Dim b As New Browser()
         Dim id As Integer = CreateAndSave(b)
         AddLine(b, "M001", "2", 2)
@@ -72,6 +72,10 @@ Public Class DocumentTests
         Assert.Equal("Approved", b.Text("lbDocumentStatus"))
         Assert.False(b.Shown("btnSave") Or b.Shown("btnAppove") Or b.Shown("trEdit"))
         Assert.DoesNotContain("ModeEdit", b.Html)
+
+        b.Click("btnCancelDocment")
+        Assert.Equal(99, Doc(id)("DocumentStatus"))
+        Assert.Equal({50000D, 0D}, {Stock(1, 1), Stock(3, 1)})
     End Sub
 
     <Fact>
