@@ -220,10 +220,11 @@ Namespace POSInventoryPOROModule
 
             Dim doc As Document_Data = data.MainDocument
             Dim requested As DataTable = objDB.List("SELECT MaterialID, SUM(UnitSmallAmount) AS Amount FROM docdetail WHERE DocumentID = @p0 GROUP BY MaterialID", objCnn, doc.DocumentRefID)
-            Dim transferred As DataTable = objDB.List("SELECT dd.MaterialID, SUM(dd.UnitSmallAmount) AS Amount, COUNT(DISTINCT d.DocumentID) AS Documents FROM docdetail dd JOIN document d ON d.DocumentID = dd.DocumentID " &
-                                                      "WHERE @p0 <> 0 AND d.DocumentRefID = @p0 AND d.DocumentStatus = 2 AND d.DocumentID <> @p1 GROUP BY dd.MaterialID WITH ROLLUP", objCnn, doc.DocumentRefID, documentID)
-            ' The place of this document among the approved transfers of its request: 1 when no other was approved before.
-            doc.CountNoForCompare = If(doc.DocumentRefID = 0, 0, 1 + CInt(If(transferred.Rows.Count > 0, transferred.Rows(transferred.Rows.Count - 1)("Documents"), 0)))
+            Dim transferred As DataTable = objDB.List("SELECT dd.MaterialID, SUM(dd.UnitSmallAmount) AS Amount FROM docdetail dd JOIN document d ON d.DocumentID = dd.DocumentID " &
+                                                      "WHERE @p0 <> 0 AND d.DocumentRefID = @p0 AND d.DocumentStatus = 2 AND d.DocumentID <> @p1 GROUP BY dd.MaterialID", objCnn, doc.DocumentRefID, documentID)
+            ' The place of this document among the approved transfers of its request: 1 when no other was approved.
+            doc.CountNoForCompare = If(doc.DocumentRefID = 0, 0, 1 + CInt(objDB.List("SELECT COUNT(*) FROM document WHERE DocumentRefID = @p0 AND DocumentStatus = 2 AND DocumentID <> @p1",
+                                                                                      objCnn, doc.DocumentRefID, documentID).Rows(0)(0)))
 
             data.CompareWithMaterialList.Clear()
             For Each line As DocDetail_Data In doc.DocDetailList
@@ -266,8 +267,6 @@ Namespace POSInventoryPOROModule
                           "VALUES (@p0, @p1, '', 0, CURDATE(), @p2, @p3, '', @p4, @p5, @p6, NOW())", objCnn, invID, documentTypeID, toInvID, note, refID, refShopID, staffID)
             Dim newID As Integer = CInt(objDB.List("SELECT LAST_INSERT_ID()", objCnn).Rows(0)(0))
             objDB.Execute("UPDATE document d JOIN documenttype t ON t.DocumentTypeID = d.DocumentTypeID SET d.DocumentNumber = CONCAT(t.DocumentPrefix, LPAD(d.DocumentID, 6, '0')) WHERE d.DocumentID = @p0", objCnn, newID)
-            doc.DocumentID = newID
-            doc.DocumentShopID = invID
             Return LoadDocumentDetail(newID, invID, False, 0, 0, doc, resultText)
         End Function
 
