@@ -90,14 +90,12 @@ Namespace POSInventoryPOROModule
         Private objDB As CDBUtil
         Private objCnn As MySqlConnection
         Private staffID As Integer
-        Private invID As Integer
         Private langID As Integer
 
         Public Sub New(ByVal objDB As CDBUtil, ByVal objCnn As MySqlConnection, ByVal staffID As Integer, ByVal invID As Integer, ByVal langID As Integer)
             Me.objDB = objDB
             Me.objCnn = objCnn
             Me.staffID = staffID
-            Me.invID = invID
             Me.langID = langID
         End Sub
 
