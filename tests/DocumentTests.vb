@@ -5,8 +5,7 @@ Public Class DocumentTests
 
     ' Creates a document on the page and returns its id.
     Public Shared Function Create(ByVal b As Browser, Optional ByVal staff As Integer = 1) As Integer
-        b.Page(staff:=staff).Click("btnCreateDocument")
-        Return CInt(Web.HttpUtility.ParseQueryString(b.Url.Query)("DocumentID"))
+        Return b.Page(staff:=staff).Click("btnCreateDocument").DocumentID
     End Function
 
     ' Creates a document and saves it to Silom branch (inventory 3).
@@ -97,8 +96,7 @@ Public Class DocumentTests
         Assert.Equal(-1000D, Stock(1, 1))
 
         Dim tomorrow As DateTime = Today.AddDays(1)
-        Create(b)
-        Dim future As Integer = CInt(Web.HttpUtility.ParseQueryString(b.Url.Query)("DocumentID"))
+        Dim future As Integer = Create(b)
         b.Click("btnSave", "ddlToInv", "3", "RdoDocs_DdlDay", tomorrow.Day.ToString, "RdoDocs_DdlMonth", tomorrow.Month.ToString, "RdoDocs_DdlYear", tomorrow.Year.ToString)
         AddLine(b, "M001", "1", 2)
         b.Click("btnAppove")

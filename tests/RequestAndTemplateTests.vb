@@ -5,10 +5,6 @@ Public Class RequestAndTemplateTests
 
     Private Const FromRequest As String = "&Action=4&DocumentID=1&DocumentShopID=2&DocumentStatus=2&RefDocumentShopID=2"
 
-    Private Shared Function NewID(ByVal b As Browser) As Integer
-        Return CInt(Web.HttpUtility.ParseQueryString(b.Url.Query)("DocumentID"))
-    End Function
-
     Private Shared Function Lines(ByVal id As Integer) As String
         Return String.Join(";", Sql("SELECT MaterialID, UnitID, Amount FROM docdetail WHERE DocumentID = @p0 ORDER BY DocDetailID", id).Rows.Cast(Of DataRow).
                            Select(Function(r) r(0) & " " & r(1) & " " & CDec(r(2)).ToString("0.##")))
@@ -18,7 +14,7 @@ Public Class RequestAndTemplateTests
     Public Sub ARequestDocumentStartsATransferWithItsLinesAndReference()
         Dim b As New Browser()
         b.Page(FromRequest)
-        Dim id As Integer = NewID(b)
+        Dim id As Integer = b.DocumentID
         Assert.Contains("Action=2", b.Url.Query)
         Assert.Equal({1, 2, 1, 2}, Sql("SELECT ShopID, ToInventoryID, DocumentRefID, DocumentRefShopID FROM document WHERE DocumentID = @p0", id).Rows(0).ItemArray.Select(Function(v) CInt(v)))
         Assert.Equal("1 2 2;2 3 1", Lines(id))
@@ -34,7 +30,7 @@ Public Class RequestAndTemplateTests
         Dim b As New Browser()
         Assert.True(b.Page().Shown("btnCreateDocumentfromTemplate"))
         b.Page("&Action=5&DocumentID=2&DocumentShopID=1")
-        Dim id As Integer = NewID(b)
+        Dim id As Integer = b.DocumentID
         Assert.Contains("Action=2", b.Url.Query)
         Assert.Equal({1, 3, 0}, Sql("SELECT ShopID, ToInventoryID, DocumentRefID FROM document WHERE DocumentID = @p0", id).Rows(0).ItemArray.Select(Function(v) CInt(v)))
         Assert.Equal("3 5 2;1 2 1", Lines(id))
@@ -58,7 +54,7 @@ Public Class RequestAndTemplateTests
     Private Shared Function CompareTransfer(ByVal b As Browser) As Integer
         Sql("UPDATE documenttype SET IsUseCompareForm = 1 WHERE DocumentTypeID = 3")
         b.Page(FromRequest).Click("btnSave")
-        Return NewID(b)
+        Return b.DocumentID
     End Function
 
     Private Shared Function EditLink(ByVal b As Browser, ByVal index As Integer) As String

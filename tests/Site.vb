@@ -63,6 +63,13 @@ Public Class Browser
         Return Take(client.GetAsync(BaseUrl & address).Result)
     End Function
 
+    ' The id of the document that the page's address names.
+    Public ReadOnly Property DocumentID As Integer
+        Get
+            Return CInt(Web.HttpUtility.ParseQueryString(Url.Query)("DocumentID"))
+        End Get
+    End Property
+
     ' Opens the page with the sample query and what follows it.
     Public Function Page(Optional ByVal more As String = "", Optional ByVal staff As Integer = 1) As Browser
         Return Open("TransferDocument.aspx?" & Query.Replace("StaffID=1&StaffRoleID=1", "StaffID=" & staff & "&StaffRoleID=" & staff) & more)
