@@ -2340,6 +2340,7 @@ Public Class Inventory_TransferDocument
         Dim tmpAmount As String = ""
         RetrieveAllUnitValueFromUnitCombo(ddlUnit.SelectedValue, tmpUnitLargeID, tmpAmount)
         lbMaterialStock.Text = tmpAmount
+        If LoadNewDocument(CType(hdfDocumentShopID.Value, Integer), CType(hdfDocumentID.Value, Integer), 0, 0, tmpAmount) Then UnitName(FocusControl.Unit, CType(hdfDocDetailID.Value, Integer), CType(hdfMaterialID.Value, Integer), tmpUnitLargeID, hdfDocumentShopID.Value)
     End Sub
 
     Protected Sub btnCreateDocumentfromTemplate_ServerClick(sender As Object, e As EventArgs) Handles btnCreateDocumentfromTemplate.ServerClick

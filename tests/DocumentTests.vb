@@ -53,9 +53,10 @@ Public Class DocumentTests
         Assert.Contains("Action=2", b.Url.Query)
         Assert.Equal({"Saved", "3", "20", "INV-7"}, {b.Text("lbDocumentStatus"), b.Selected("ddlToInv"), b.Selected("RdoDues_DdlDay"), b.Selected("txtInvoice")})
         Assert.True(b.Shown("btnAppove") And b.Shown("btnPrint") And b.Shown("trEdit"))
+        Assert.Contains("disabled=", b.Tag("ddlInv"))
 
         b.Click("btnSave")
-        Assert.Equal({1, 1}, {Doc(id)("DocumentStatus"), Doc(id)("UpdateStaffID")})
+        Assert.Equal({1, 1, 1}, {Doc(id)("DocumentStatus"), Doc(id)("UpdateStaffID"), Doc(id)("ShopID")})
         Assert.Contains("Updated by: </span><span>สมชาย  ใจดี</span>", b.Html)
     End Sub
 

@@ -74,6 +74,28 @@ Public Class LineTests
     End Sub
 
     <Fact>
+    Public Sub SaveLineChecksTheStockInTheUnitChosenLastWhenAddingAndEditing()
+        Dim b As New Browser()
+        Dim id As Integer = DocumentTests.CreateAndSave(b)
+        b.Click("txtCode", "txtCode", "M001")
+        b.Click("ddlUnit", "ddlUnit", b.Options("ddlUnit")(0), "txtAmount", "60000")
+        Assert.Equal({"50,000.00 กรัม g", "60000"}, {b.Text("lbMaterialStock"), b.Selected("txtAmount")})
+        Assert.StartsWith("1|", b.Selected("ddlUnit"))
+        b.Click("btnSaveMaterial")
+        Assert.Contains("alert('! สต๊อกสินค้าไม่เพียงพอ", b.Html)
+        Assert.Equal(0, Lines(id).Rows.Count)
+        b.Click("btnSaveMaterial", "txtAmount", "500")
+        Assert.Equal({1, 500D, 500D}, {Lines(id).Rows(0)("UnitID"), Lines(id).Rows(0)("Amount"), Lines(id).Rows(0)("UnitSmallAmount")})
+
+        DocumentTests.AddLine(b, "M001", "3", 2)
+        DocumentTests.AddLine(b, "M003", "1", 5)
+        b.Page("&Action=3&ModeEdit=1&DocDetailID=" & Lines(id).Rows(1)("DocDetailID") & "&DocumentID=" & id & "&DocumentShopID=1")
+        b.Click("ddlUnit", "ddlUnit", b.Options("ddlUnit")(0), "txtAmount", "500")
+        b.Click("btnSaveMaterial")
+        Assert.Equal({500D, 500D, 1D, 1000D}, {Lines(id).Rows(1)("Amount"), Lines(id).Rows(1)("UnitSmallAmount"), Lines(id).Rows(2)("Amount"), Lines(id).Rows(2)("UnitSmallAmount")})
+    End Sub
+
+    <Fact>
     Public Sub DeleteRemovesOnlyTheTickedLines()
         Dim b As New Browser()
         Dim id As Integer = DocumentTests.CreateAndSave(b)

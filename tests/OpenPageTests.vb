@@ -13,6 +13,7 @@ Public Class OpenPageTests
         Assert.Equal("-", b.Text("lbDocumentStatus"))
         Assert.Equal({Today.Day.ToString, Today.Month.ToString, Today.Year.ToString}, {b.Selected("RdoDocs_DdlDay"), b.Selected("RdoDocs_DdlMonth"), b.Selected("RdoDocs_DdlYear")})
         Assert.Equal({"-1", "-1", "-1"}, {b.Selected("RdoDues_DdlDay"), b.Selected("RdoDues_DdlMonth"), b.Selected("RdoDues_DdlYear")})
+        Assert.All({"ddlInv", "ddlToInv", "RdoDocs_DdlDay", "RdoDocs_DdlMonth", "RdoDues_DdlYear"}, Sub(id) Assert.Contains("disabled=", b.Tag(id)))
         Assert.Equal({"1", "2", "3", "4"}, b.Options("ddlInv"))
         Assert.Equal("1", b.Selected("ddlInv"))
         Assert.Equal({"2", "3", "4"}, b.Options("ddlToInv"))
@@ -21,6 +22,8 @@ Public Class OpenPageTests
         b.Open("TransferDocument.aspx?" & Query.Replace("LangID=2", "LangID=1"))
         Assert.Equal("สร้างเอกสาร", b.Text("btnCreateDocument"))
         Assert.Equal("จากคลัง", b.Text("lb3"))
+        Assert.Equal("-มกราคมกุมภาพันธ์มีนาคมเมษายนพฤษภาคมมิถุนายนกรกฎาคมสิงหาคมกันยายนตุลาคมพฤศจิกายนธันวาคม", Regex.Replace(b.Text("RdoDocs_DdlMonth"), "\s", ""))
+        Assert.Equal(Today.Month.ToString, b.Selected("RdoDocs_DdlMonth"))
     End Sub
 
     <Fact>
@@ -34,6 +37,7 @@ Public Class OpenPageTests
     Public Sub ChoosingAnotherFromInventoryRefillsTheToInventoryList()
         Dim b As New Browser()
         b.Page().Click("btnCreateDocument")
+        Assert.DoesNotContain("disabled=", b.Tag("ddlInv") & b.Tag("RdoDocs_DdlMonth"))
         b.Click("ddlInv", "ddlInv", "2")
         Assert.Equal({"1", "3"}, b.Options("ddlToInv"))
     End Sub

@@ -70,7 +70,7 @@ Public Class RequestAndTemplateTests
         Assert.Matches("checkbl.gif.*>M001<.*>2.00</td>.*checkbl.gif.*>M002<.*>1.00</td>", b.Html.Replace(vbLf, ""))
 
         b.Open(EditLink(b, 0))
-        Assert.Equal("2.00", b.Text("lbRequestAmount"))
+        Assert.Equal({"2.00", "2.00"}, {b.Text("lblOriginalRequestAmount"), b.Text("lbRequestAmount")})
         b.Click("btnSaveMaterial", "txtAmount", "2.3")
         Assert.Contains("alert('The system does not allow transferring more than 10.00 % of the requested amount')", b.Html)
         Assert.Equal("1 2 2;2 3 1", Lines(id))
@@ -89,13 +89,19 @@ Public Class RequestAndTemplateTests
         Dim first As Integer = CompareTransfer(b)
         b.Click("btnDelete", "chk", Sql("SELECT MAX(DocDetailID) FROM docdetail WHERE DocumentID = @p0", first).Rows(0)(0).ToString)
         b.Open(EditLink(b, 0))
-        b.Click("btnSaveMaterial", "txtAmount", "1")
+        b.Click("btnSaveMaterial", "txtAmount", "0.5")
         b.Click("btnAppove")
         Assert.Equal(3, Scalar("SELECT DocumentStatus FROM document WHERE DocumentID = 1"))
         Assert.False(b.Shown("thRequestAmount"))
 
-        CompareTransfer(b)
+        Dim second As Integer = CompareTransfer(b)
         Assert.True(b.Shown("thRequestAmount"))
-        Assert.Matches("crossbl.gif.*>M001<.*<td style=""text-align:center;"">2.00</td> <td style=""text-align:center;"">1</td>", b.Html.Replace(vbLf, ""))
+        Assert.Matches("crossbl.gif.*>M001<.*<td style=""text-align:center;"">2.00</td> <td style=""text-align:center;"">0.5</td>", b.Html.Replace(vbLf, ""))
+        b.Open(EditLink(b, 0))
+        Assert.Equal({"2.00", "1.50"}, {b.Text("lblOriginalRequestAmount"), b.Text("lbRequestAmount")})
+        b.Click("btnSaveMaterial", "txtAmount", "1.7")
+        Assert.Equal("1 2 2;2 3 1", Lines(second))
+        b.Click("btnSaveMaterial", "txtAmount", "1.65")
+        Assert.Equal("1 2 1.65;2 3 1", Lines(second))
     End Sub
 End Class

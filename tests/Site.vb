@@ -83,16 +83,17 @@ Public Class Browser
         Return If(m.Success, Net.WebUtility.HtmlDecode(m.Groups(1).Value), Nothing)
     End Function
 
-    ' What the browser would send for the form as it stands: fields, selected options, ticked boxes.
-    Public Function FormFields() As List(Of KeyValuePair(Of String, String))
+    ' What the browser would send for the form as it stands: fields, selected options, ticked boxes; no disabled field unless asked.
+    Public Function FormFields(Optional ByVal disabledToo As Boolean = False) As List(Of KeyValuePair(Of String, String))
         Dim fields As New List(Of KeyValuePair(Of String, String))
         For Each m As Match In Regex.Matches(Html, "<input" & Inside & ">")
             Dim type As String = Attr(m.Value, "type"), name As String = Attr(m.Value, "name")
-            If name Is Nothing OrElse Attr(m.Value, "disabled") IsNot Nothing Then Continue For
+            If name Is Nothing OrElse (Not disabledToo AndAlso Attr(m.Value, "disabled") IsNot Nothing) Then Continue For
             If type = "checkbox" AndAlso Attr(m.Value, "checked") Is Nothing Then Continue For
             fields.Add(New KeyValuePair(Of String, String)(name, If(Attr(m.Value, "value"), "")))
         Next
         For Each m As Match In Regex.Matches(Html, "<select" & Inside & ">(.*?)</select>", RegexOptions.Singleline)
+            If Not disabledToo AndAlso Attr(m.Groups(1).Value, "disabled") IsNot Nothing Then Continue For
             Dim options = Regex.Matches(m.Groups(2).Value, "<option" & Inside & ">").Cast(Of Match)().Select(Function(o) o.Value).ToList()
             Dim chosen As String = If(options.FirstOrDefault(Function(o) o.Contains("selected=")), options.FirstOrDefault())
             If chosen IsNot Nothing Then fields.Add(New KeyValuePair(Of String, String)(Attr(m.Groups(1).Value, "name"), Attr(chosen, "value")))
@@ -128,7 +129,7 @@ Public Class Browser
     End Function
 
     Public Function Selected(ByVal id As String) As String
-        Return FormFields().First(Function(f) f.Key = id).Value
+        Return FormFields(True).First(Function(f) f.Key = id).Value
     End Function
 
     Public Function Options(ByVal id As String) As List(Of String)

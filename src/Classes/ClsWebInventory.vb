@@ -101,7 +101,8 @@ Namespace ClsWebInventory
             End Function
 
             Public Shared Function Month(ByVal langID As Integer) As List(Of DropDownListDate_Data)
-                Dim names() As String = CultureInfo.GetCultureInfo(If(langID = 1, "th-TH", "en-US")).DateTimeFormat.MonthNames
+                Dim names() As String = If(langID = 1, {"มกราคม", "กุมภาพันธ์", "มีนาคม", "เมษายน", "พฤษภาคม", "มิถุนายน", "กรกฎาคม", "สิงหาคม", "กันยายน", "ตุลาคม", "พฤศจิกายน", "ธันวาคม"},
+                                           CultureInfo.GetCultureInfo("en-US").DateTimeFormat.MonthNames)
                 Dim list = NoDate()
                 For m As Integer = 1 To 12
                     list.Add(New DropDownListDate_Data With {.Value = m, .Text = names(m - 1)})

@@ -38,8 +38,8 @@ Namespace POSInventoryPOROModule
         Public DocDetailList As New List(Of DocDetail_Data)
     End Class
 
-    ' Beside a line of the main document: the requested amount (smallest unit), what other approved transfers of the request moved,
-    ' and in MainMaterialData the line's unit ratio with what remains requested.
+    ' Beside a line of the main document: the requested amount (smallest unit), what remains requested after the other approved transfers
+    ' of the request, and in MainMaterialData the line's unit ratio with what remains requested.
     Public Class CompareMaterial_Data
         Public MainMaterialData As DocDetail_Data
         Public OriginalDisplayAmount As Decimal
@@ -228,7 +228,7 @@ Namespace POSInventoryPOROModule
             For Each line As DocDetail_Data In doc.DocDetailList
                 Dim original As Decimal = SumOf(requested, line.MaterialID)
                 Dim done As Decimal = SumOf(transferred, line.MaterialID)
-                data.CompareWithMaterialList.Add(New CompareMaterial_Data With {.OriginalSmallAmount = original, .OriginalDisplayAmount = original * line.UnitRatio, .RequestSmallAmount = done,
+                data.CompareWithMaterialList.Add(New CompareMaterial_Data With {.OriginalSmallAmount = original, .OriginalDisplayAmount = original * line.UnitRatio, .RequestSmallAmount = original - done,
                                                  .MainMaterialData = New DocDetail_Data With {.UnitRatio = line.UnitRatio, .UnitSmallAmount = original - done}})
             Next
             Return True
