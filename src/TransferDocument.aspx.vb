@@ -2033,7 +2033,7 @@ Public Class Inventory_TransferDocument
         Else
             msgResponse.Text = msg
             CheckForWorkingDocument(staffID, msg)
-            Response.Redirect("TransferDocument.aspx?Action=1&DocumentID=" & hdfDocumentID.Value & "&DocumentShopID=" & hdfDocumentShopID.Value & pms_url)
+            ClientScript.RegisterStartupScript(Me.GetType(), "myalert", "alert('" & msgResponse.Text & "'); window.location.href = 'TransferDocument.aspx?Action=1&DocumentID=" & hdfDocumentID.Value & "&DocumentShopID=" & hdfDocumentShopID.Value & pms_url & "';", True)
         End If
     End Sub
 
@@ -2154,7 +2154,7 @@ Public Class Inventory_TransferDocument
                 End If
             End If
         Catch ex As Exception
-
+            msgResponse.Text = ex.Message
         End Try
     End Sub
 
@@ -2222,8 +2222,8 @@ Public Class Inventory_TransferDocument
                                                         "','_blank','location=1,status=1,scrollbars=1,width=800,height=600')", True)
 
                     If CanOverTransfer <> 0 Then
-                        If ApproveDocument(msg) = True Then
-                            Response.Redirect("TransferDocument.aspx?Action=2&DocumentID=" & hdfDocumentID.Value & "&DocumentShopID=" & hdfDocumentShopID.Value & pms_url)
+                        If SaveDocument(msg) AndAlso ApproveDocument(msg) = True Then
+                            Page.ClientScript.RegisterStartupScript(Me.GetType(), "Approved", vbLf & "window.location.href = 'TransferDocument.aspx?Action=2&DocumentID=" & hdfDocumentID.Value & "&DocumentShopID=" & hdfDocumentShopID.Value & pms_url & "';", True)
                         Else
                             msgResponse.Text = msg
                             CheckForWorkingDocument(staffID, msg)
@@ -2263,7 +2263,6 @@ Public Class Inventory_TransferDocument
             End If
         Else
             docDetailIds = New Integer() {}
-            ReDim Preserve docDetailIds(docDetailIds.Length)
         End If
 
         If docDetailIds.Count() > 0 Then

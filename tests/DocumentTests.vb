@@ -92,9 +92,11 @@ Public Class DocumentTests
         Assert.Contains("MaterialInSockForTransfer.aspx?Action=1&DocumentID=" & id, b.Html)
         Assert.Equal(1, Doc(id)("DocumentStatus"))
         Sql("UPDATE property SET AllowTranferWhenNoMaterialInStock = 1")
-        b.Click("btnAppove")
-        Assert.Equal(2, Doc(id)("DocumentStatus"))
+        b.Click("btnAppove", "txtNote", "Short of sugar")
+        Assert.Equal({2, "Short of sugar"}, {Doc(id)("DocumentStatus"), Doc(id)("DocumentNote")})
         Assert.Equal(-1000D, Stock(1, 1))
+        Assert.Contains("MaterialInSockForTransfer.aspx?Action=1&DocumentID=" & id, b.Html)
+        Assert.Contains("window.location.href = 'TransferDocument.aspx?Action=2&DocumentID=" & id, b.Html)
 
         Dim tomorrow As DateTime = Today.AddDays(1)
         Dim future As Integer = Create(b)
