@@ -148,8 +148,6 @@ Public Class Inventory_TransferDocument
     Dim headHQOrBranch As Integer = 0
     Dim checkConHQ As Boolean = True
 
-    Dim IPServer As String = ""
-    Dim DBName As String = ""
     Dim ReceiveSetting As New ClsWebInventory.PropertyValue_Data
 
     Dim propertyAuthoizeWindows As Integer = 0
@@ -410,7 +408,6 @@ Public Class Inventory_TransferDocument
 
     Sub SetLanguage()
         Try
-            Dim i As Integer = 0
             Dim reportFile As String = "Language02.xml"
             Dim path As String = Request.PhysicalApplicationPath
             path = path & "\Resources\"
@@ -504,7 +501,6 @@ Public Class Inventory_TransferDocument
 
         Dim tr1 As New StringBuilder
         Dim tr2 As New StringBuilder
-        Dim tr3 As New StringBuilder
 
         If docTransferData.DocDetailList.Count > 0 Then
             btnDelete.Disabled = False
@@ -702,7 +698,6 @@ Public Class Inventory_TransferDocument
 
         Dim tr1 As New StringBuilder
         Dim tr2 As New StringBuilder
-        Dim tr3 As New StringBuilder
 
         If docTransferCompareData.MainDocument.DocDetailList.Count > 0 Then
             btnDelete.Disabled = False
@@ -961,20 +956,6 @@ Public Class Inventory_TransferDocument
     End Sub
 
     Private Sub DisplayDocumentHeaderAndSummary(ByVal dData As Document_Data)
-
-        Dim displayDocDetailID As Integer = 0
-        Dim editDocDetailID As Integer = 0
-        Dim modColor As Integer = 0
-
-        Dim color As String = ""
-        Dim colormsg As String = ""
-
-        Dim editMode As Boolean = False
-
-        Dim editMaterialCode As String = ""
-
-        Dim editAmount As Decimal = Nothing
-        Dim editUnitID As Integer = Nothing
 
         If dData.DocumentStatus = -1 Then
             lbDocumentStatus.Text = "-"
@@ -1490,12 +1471,9 @@ Public Class Inventory_TransferDocument
 
         Dim materialUnitForDocDetail As New List(Of MaterialUnitForDocDetail_Data)
 
-        Dim displayText As String = ""
         Dim displayValue As String = ""
 
         ddlUnit.Items.Clear()
-
-        dtCurrentStock = New DataTable
 
         If docTypeProperty.IsUseCompareForm Then
             docData = docTransferCompareData.MainDocument
@@ -1513,10 +1491,6 @@ Public Class Inventory_TransferDocument
         Catch ex As Exception
 
         End Try
-        checkData = ""
-        currentStockAmount = Nothing
-
-        remainAmount = Nothing
         checkData = "productid=" & CType(materialID, String)
         datarow = dtCurrentStock.Select(checkData)
 
@@ -1581,7 +1555,6 @@ Public Class Inventory_TransferDocument
 #Region "Search Initial Material/Unit"
     Public Sub InitailMaterialInControl(ByVal actionBy As FocusControl)
         Dim colormsg As String = ""
-        Dim amount As Decimal = Nothing
         Dim materialList As List(Of ListMaterialDetail_Data)
 
         If LoadNewDocument(CType(Request.QueryString("DocumentShopID"), Integer), CType(Request.QueryString("DocumentID"), Integer), CType(Request.QueryString("OldDocumentShopID"), Integer), CType(Request.QueryString("OldDocumentID"), Integer), colormsg) Then
@@ -1596,10 +1569,6 @@ Public Class Inventory_TransferDocument
                     lbMaterialName.ForeColor = Drawing.Color.Black
                     txtAmount.Text = materialList(0).AddAmount.ToString(formatObject.MaterialQtyFormat, InvC)
                     UnitName(FocusControl.Code, -1, materialList(0).MaterialID, -1, Request.QueryString("DocumentShopID"))
-
-                    If IsNumeric(txtAmount.Text) Then
-                        amount = CType(txtAmount.Text, Decimal)
-                    End If
                 Else
                     btnSaveMaterial.Disabled = True
                     lbMaterialName.Text = "No Data"
@@ -2100,9 +2069,6 @@ Public Class Inventory_TransferDocument
             Dim CanOverTransfer As Integer
             Dim msg As String = ""
             Dim TransferAmount As Decimal = Nothing
-            Dim RequestTranferAmount As Decimal = Nothing
-            Dim showAmountSection As Decimal = Nothing
-            Dim totalTransferAmount As Decimal = Nothing
             Dim dtProperty As New DataTable
 
             If IsNumeric(txtAmount.Text) Then
@@ -2166,9 +2132,7 @@ Public Class Inventory_TransferDocument
         Dim msg As String = ""
         Dim docID As Integer = 0
         Dim docShopID As Integer = 0
-        Dim dataval As New DataTable
         Dim dtMaterialInStock As List(Of MaterialTransferAndCurrentAmount_Data)
-        Dim sText As String = ""
 
         If Request.QueryString("Action") Is Nothing Or Request.QueryString("Action") = 1 Then
             docID = CType(hdfDocumentID.Value, Integer)
@@ -2213,8 +2177,6 @@ Public Class Inventory_TransferDocument
                         CanOverTransfer = 0
                     End If
 
-                    Dim msgMaterial As String = ""
-
                     Page.ClientScript.RegisterStartupScript(Me.GetType(), "KEY", "window.open('MaterialInSockForTransfer.aspx?Action=1&DocumentID=" & hdfDocumentID.Value &
                                                         "&DocumentShopID=" & hdfDocumentShopID.Value &
                                                         "&selInvID=" & ddlInv.SelectedValue &
@@ -2240,16 +2202,12 @@ Public Class Inventory_TransferDocument
     Protected Sub btnDelete_ServerClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnDelete.ServerClick
         Dim docDetailIds() As Integer
         Dim resultText As String = ""
-        Dim str As String = ""
 
         Dim chkList As String = Request.Form("chk")
 
-        str = ""
         If Not chkList = "" Then
-            str = chkList
-
-            If str.IndexOf(",") >= 0 Then
-                Dim strs() As String = str.Split(","c)
+            If chkList.IndexOf(",") >= 0 Then
+                Dim strs() As String = chkList.Split(","c)
 
                 docDetailIds = New Integer() {}
                 For i As Integer = 0 To strs.Length - 1
@@ -2259,7 +2217,7 @@ Public Class Inventory_TransferDocument
             Else
                 docDetailIds = New Integer() {}
                 ReDim Preserve docDetailIds(docDetailIds.Length)
-                docDetailIds(docDetailIds.Length - 1) = CType(str, Integer)
+                docDetailIds(docDetailIds.Length - 1) = CType(chkList, Integer)
             End If
         Else
             docDetailIds = New Integer() {}
