@@ -218,14 +218,14 @@ Public Class Inventory_TransferDocument
 
             InvId = CType(Request.QueryString("InvenID"), Integer)
 
-            If CType(Request.QueryString("InvenID"), Integer) = 1 Then
+            If InvId = 1 Then
                 headHQOrBranch = 0
             Else
                 headHQOrBranch = 1
             End If
             ReceiveSetting = ClsWebInventory.Shops.GetPropertyValue(objDB, objCnn)
 
-            pms_url += "&headHQOrBranch=" & CType(headHQOrBranch, String)
+            pms_url += "&headHQOrBranch=" & headHQOrBranch
 
             docTransferData = New Document_Data
             docTransferCompareData = New DocumentWithCompareMaterial_Data
@@ -1491,7 +1491,7 @@ Public Class Inventory_TransferDocument
         Catch ex As Exception
 
         End Try
-        checkData = "productid=" & CType(materialID, String)
+        checkData = "productid=" & materialID
         datarow = dtCurrentStock.Select(checkData)
 
         If datarow.GetUpperBound(0) >= 0 Then
@@ -2100,7 +2100,7 @@ Public Class Inventory_TransferDocument
             Else
                 If Request.QueryString("Action") = 3 Then
                     If docTypeProperty.IsUseCompareForm AndAlso docTypeProperty.CanReceiveAmountUpToPercent > 0 Then
-                        Dim maxUpToAmuont As Decimal = CType(hdfCompareRequestAmount.Value * (CType(100, Decimal) + docTypeProperty.CanReceiveAmountUpToPercent) / 100, Decimal)
+                        Dim maxUpToAmuont As Decimal = hdfCompareRequestAmount.Value * (100 + docTypeProperty.CanReceiveAmountUpToPercent) / 100
 
                         If TransferAmount > maxUpToAmuont Then
                             ClientScript.RegisterStartupScript(Me.GetType(), "myalert", "alert('" & msgTransferUpToAmount & "');", True)
