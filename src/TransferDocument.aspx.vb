@@ -291,8 +291,7 @@ Public Class Inventory_TransferDocument
                                     DisableButton()
                                     ShowReport(FocusControl.Initail)
 
-                                    If Not Request.QueryString("ModeEdit") Is Nothing Then
-                                    Else
+                                    If Request.QueryString("ModeEdit") Is Nothing Then
                                         txtCode.Focus()
                                     End If
                                 Else
@@ -536,10 +535,6 @@ Public Class Inventory_TransferDocument
 
                     hdfIndexList.Value = i
                 Else
-                    If docTransferData.DocumentStatus = 1 Then
-
-                    End If
-
                     If displayDocDetailID > -1 Then
                         If modColor = 0 Then
                             tr1.Append("<tr class=""row1""" & color & ">")
@@ -599,8 +594,7 @@ Public Class Inventory_TransferDocument
             Next
         End If
 
-        If docTransferData.DocumentStatus = 1 Then
-        Else
+        If docTransferData.DocumentStatus <> 1 Then
             trEdit.Style.Add("display", "none")
         End If
         Me.tr1.Text = tr1.ToString
@@ -762,10 +756,6 @@ Public Class Inventory_TransferDocument
 
                     hdfIndexList.Value = i
                 Else
-                    If docTransferCompareData.MainDocument.DocumentStatus = 1 Then
-
-                    End If
-
                     If displayDocDetailID > -1 Then
                         If modColor = 0 Then
                             tr1.Append("<tr class=""row1""" & color & ">")
@@ -873,8 +863,7 @@ Public Class Inventory_TransferDocument
             Next
         End If
 
-        If docTransferCompareData.MainDocument.DocumentStatus = 1 Then
-        Else
+        If docTransferCompareData.MainDocument.DocumentStatus <> 1 Then
             trEdit.Style.Add("display", "none")
         End If
 
@@ -1544,7 +1533,6 @@ Public Class Inventory_TransferDocument
 
         lbMaterialStock.Text = strFrontResultText
 
-        lbMaterialName.Text = lbMaterialName.Text
         hdfMaterialID.Value = materialID
         hdfMaterialUnitID.Value = displayValue
         hdfDocDetailID.Value = editDocDetailID
@@ -1899,8 +1887,6 @@ Public Class Inventory_TransferDocument
         Else
             If docData.DocumentDate = newDocumentDate Then
                 newDocumentDate = docData.DocumentDate
-            Else
-                newDocumentDate = newDocumentDate
             End If
 
             Return True
