@@ -407,10 +407,10 @@ Public Class Inventory_TransferDocument
 
     Sub SetLanguage()
         Try
-            Dim reportFile As String = "Language02.xml"
+            Dim languageFile As String = "Language02.xml"
             Dim path As String = Request.PhysicalApplicationPath
             path = path & "\Resources\"
-            path = path & reportFile
+            path = path & languageFile
 
             ListLangData = pRoMiSeLanguage.pRoMiSeLanguage.ListLangInfo(10004, 1, -1, langID, path)
             btnCreateDocument.InnerText = ListLangData(0).Lang
@@ -1633,15 +1633,15 @@ Public Class Inventory_TransferDocument
                                     ByVal UnitId As Integer,
                                     ByVal extra_text1 As String,
                                     ByRef resultText As String) As Boolean
-        Dim tmpNewDocDetail As Document_Data
+        Dim tmpDocument As Document_Data
         If LoadNewDocument(CType(Request.QueryString("DocumentShopID"), Integer), CType(Request.QueryString("DocumentID"), Integer), CType(Request.QueryString("OldDocumentShopID"), Integer), CType(Request.QueryString("OldDocumentID"), Integer), resultText) Then
             If docTypeProperty.IsUseCompareForm Then
-                tmpNewDocDetail = docTransferCompareData.MainDocument
+                tmpDocument = docTransferCompareData.MainDocument
             Else
-                tmpNewDocDetail = docTransferData
+                tmpDocument = docTransferData
             End If
 
-            If Not objInv.AddDocDetailForTransferRequest(tmpNewDocDetail, materialId, Amount, UnitId, "", 0, 0, 0, 0, 0, 0, 0, extra_text1, "", "", "", "", resultText) Then
+            If Not objInv.AddDocDetailForTransferRequest(tmpDocument, materialId, Amount, UnitId, "", 0, 0, 0, 0, 0, 0, 0, extra_text1, "", "", "", "", resultText) Then
                 Return False
             End If
 
@@ -1657,15 +1657,15 @@ Public Class Inventory_TransferDocument
                                         ByVal UnitId As Integer,
                                         ByVal extra_text1 As String,
                                         ByRef resultText As String) As Boolean
-        Dim tmpNewDocDetail As Document_Data
+        Dim tmpDocument As Document_Data
         If LoadNewDocument(CType(Request.QueryString("DocumentShopID"), Integer), CType(Request.QueryString("DocumentID"), Integer), CType(Request.QueryString("OldDocumentShopID"), Integer), CType(Request.QueryString("OldDocumentID"), Integer), resultText) Then
             If docTypeProperty.IsUseCompareForm Then
-                tmpNewDocDetail = docTransferCompareData.MainDocument
+                tmpDocument = docTransferCompareData.MainDocument
             Else
-                tmpNewDocDetail = docTransferData
+                tmpDocument = docTransferData
             End If
 
-            If Not objInv.UpdateDocDetailForTransferRequest(tmpNewDocDetail, indexList, materialId, Amount, UnitId, "", 0, 0, 0, 0, 0, 0, 0, extra_text1, "", "", "", "", resultText) Then
+            If Not objInv.UpdateDocDetailForTransferRequest(tmpDocument, indexList, materialId, Amount, UnitId, "", 0, 0, 0, 0, 0, 0, 0, extra_text1, "", "", "", "", resultText) Then
                 Return False
             End If
 
@@ -1676,16 +1676,16 @@ Public Class Inventory_TransferDocument
     End Function
 
     Function DeleteMaterialInDocDetail(ByVal docDetailId() As Integer, ByRef resultText As String) As Boolean
-        Dim tmpNewDocDetail As Document_Data
+        Dim tmpDocument As Document_Data
 
         If LoadNewDocument(CType(Request.QueryString("DocumentShopID"), Integer), CType(Request.QueryString("DocumentID"), Integer), CType(Request.QueryString("OldDocumentShopID"), Integer), CType(Request.QueryString("OldDocumentID"), Integer), resultText) Then
             If docTypeProperty.IsUseCompareForm Then
-                tmpNewDocDetail = docTransferCompareData.MainDocument
+                tmpDocument = docTransferCompareData.MainDocument
             Else
-                tmpNewDocDetail = docTransferData
+                tmpDocument = docTransferData
             End If
 
-            If Not objInv.DeleteDocDetail(docDetailId, tmpNewDocDetail, resultText) Then
+            If Not objInv.DeleteDocDetail(docDetailId, tmpDocument, resultText) Then
                 Return False
             End If
 
